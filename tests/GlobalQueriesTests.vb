@@ -9,16 +9,15 @@ Public Class GlobalQueriesTests
     Private Const ConnectionString As String = "Server=localhost;Database=ninja_autoprov;User ID=autoprov;Password=autoprov"
 
     Public Sub New()
-        Dim con As New SQL2.DB_Connection(0, "test", 2, ConnectionString)
-        SQL2.GetDataSet(con, "DELETE FROM brands; DELETE FROM models; DELETE FROM profiles; DELETE FROM profile_params; DELETE FROM phones; DELETE FROM phone_polls;
+        SaveConnection(ConnectionString)
+        Application.InitApplication()
+        SQL2.GetDataSet(App("AppDbConnections")(0), "DELETE FROM brands; DELETE FROM models; DELETE FROM profiles; DELETE FROM profile_params; DELETE FROM phones; DELETE FROM phone_polls;
             INSERT INTO brands VALUES (1, 'BrandA', 'salt1'), (2, 'BrandB', 'salt2');
             INSERT INTO models VALUES (1, 1, 'T46'), (2, 2, 'D785');
             INSERT INTO profiles VALUES (1, 'office'), (2, 'lobby');
             INSERT INTO profile_params VALUES (1, 1, 'ring', 'a'), (2, 2, 'ring', 'b');
             INSERT INTO phones VALUES (1, '00:15:65:00:00:01', 1, 1), (2, '00:04:13:00:00:02', 2, 2);
             INSERT INTO phone_polls VALUES (1, 3, NOW()), (2, 4, NOW());")
-        SaveConnection(ConnectionString)
-        Application.InitApplication()
     End Sub
 
     <Fact>
