@@ -9,8 +9,6 @@ Module Program
 
         For Each name As String In args
             HelpersAutoprov.Application.SetApplicationGlobalVariable(name, True)
-            ' The error path leaves the lock held; ASP.NET releases it at the request's end.
-            System.Web.HttpContext.Current.Application.UnLock()
 
             Dim value As Object = HelpersAutoprov.Application.GetApplicationGlobalVariable(name)
             If TypeOf value Is DataSet Then

@@ -106,6 +106,7 @@ Public Class Application
         Catch ex As Exception
             ' Errors are logged and not rethrown, so the caller sees no failure.
             Log.WriteLog("SetApplicationGlobalVariable", String.Format("Application({0}). Error: {1}", varName, ex.Message))
+            app.UnLock()
         End Try
 
     End Sub

@@ -95,9 +95,7 @@ Public Class INI
             If n Is Nothing Then
                 SetValue(varType, defaultValue) : retValue = defaultValue
             Else
-                ' InnerXml returns markup, so escaped characters stay escaped, for example "&amp;"
-                ' rather than "&".
-                retValue = n.InnerXml
+                retValue = n.InnerText
             End If
         Catch ex As Exception
             ' An unreadable or missing file also ends here. SetValue then recreates the file, so
@@ -145,12 +143,11 @@ Public Class INI
         Dim n As Xml.XmlElement = x.SelectSingleNode("/NinjaAutoprov/" & varName)
         If n Is Nothing Then
             n = xmlDoc.CreateElement(varName)
-            ' The value is parsed as markup, so text with "<" or a bare "&" throws.
-            n.InnerXml = value
+            n.InnerText = value
             x.AppendChild(n)
         Else
             Dim newNode As Xml.XmlElement = xmlDoc.CreateElement(varName)
-            newNode.InnerXml = value
+            newNode.InnerText = value
             ' Replacing the node keeps the element in the same position in the file.
             x.ReplaceChild(newNode, n)
         End If
@@ -224,7 +221,7 @@ Public Class INI
             Dim varName As String = [Enum].GetName(GetType(VarTypesOLD), varType)
             Dim n As Xml.XmlElement = xmlRoot.SelectSingleNode("/NinjaAutoprov/" & varName)
             If n IsNot Nothing Then
-                result = n.InnerXml
+                result = n.InnerText
                 xmlRoot.RemoveChild(n)
             End If
         Catch ex As Exception
@@ -263,7 +260,7 @@ Public Class INI
                 n.enabled = HelpersAutoprov.INI.DefaultValues.Sync.PhoneLicenses.enabled
                 n.type = HelpersAutoprov.INI.DefaultValues.Sync.PhoneLicenses.type
                 n.description = HelpersAutoprov.INI.DefaultValues.Sync.PhoneLicenses.description
-                n.time_stamp = HelpersAutoprov.INI.DefaultValues.Sync.PhoneLicenses.time_stamp
+                n.time_stamp = initDate
                 n.is_bg_task = HelpersAutoprov.INI.DefaultValues.Sync.PhoneLicenses.is_bg_task
                 n.save_xml_results = HelpersAutoprov.INI.DefaultValues.Sync.PhoneLicenses.save_xml_results
                 n.bg_task_timer_in_minutes = HelpersAutoprov.INI.DefaultValues.Sync.PhoneLicenses.bg_task_timer_in_minutes
@@ -286,6 +283,13 @@ Public Class INI
         Try
             xmlDoc.Load(xmlFilePath)
         Catch ex As Exception
+            Try
+                ' As in SetValue, a backup is attempted before deleting.
+                System.IO.File.Copy(xmlFilePath, xmlFilePath & ".bkp", True)
+            Catch
+
+            End Try
+
             System.IO.File.Delete(xmlFilePath)
 
             Dim writter As New System.Xml.XmlTextWriter(xmlFilePath, System.Text.Encoding.UTF8)

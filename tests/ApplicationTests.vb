@@ -72,8 +72,6 @@ Public Class ApplicationTests
     Public Sub SetApplicationGlobalVariable_ErrorIsLoggedNotThrown()
         INI.SetValue(INI.VarTypes.auto_backup, "not a boolean")
         Application.SetApplicationGlobalVariable("Application_AutoBackup", True)
-        ' The error path leaves the lock held, as ASP.NET releases it at the request's end.
-        App.UnLock()
 
         Assert.Null(App("Application_AutoBackup"))
         Assert.Contains("SetApplicationGlobalVariable: Application(Application_AutoBackup). Error: ", IO.File.ReadAllText(LogPath))

@@ -51,7 +51,6 @@ Public Class GlobalQueriesTests
         SaveConnection(ConnectionString.Replace("Password=autoprov", "Password=wrong"))
         Application.SetDbConnections(App, True)
         Application.SetApplicationGlobalVariable("Application_Profiles", True)
-        App.UnLock()
 
         Assert.Null(App("Application_Profiles"))
         Assert.Contains("Application(Application_Profiles). Error: ", IO.File.ReadAllText(LogPath))

@@ -14,6 +14,9 @@ Public Class INITests
         Assert.Equal("7", INI.GetValue(INI.VarTypes.auto_backup_timer, "7"))
         Assert.Equal("7", INI.GetValue(INI.VarTypes.auto_backup_timer, "9"))
         Assert.Equal("60", INI.GetValue(INI.VarTypes.poll_counter_timer, "120"))
+
+        INI.SetValue(INI.VarTypes.apr_template_file_path, "c:\R&D <new>\t.apr")
+        Assert.Equal("c:\R&D <new>\t.apr", INI.GetValue(INI.VarTypes.apr_template_file_path, ""))
     End Sub
 
     <Fact>
@@ -31,7 +34,8 @@ Public Class INITests
     Public Sub TranslateConfigINI_MigratesOldLayout(ByVal dbType As String, ByVal expectedInConnection As String)
         WriteIni("<APP_INITIALIZED>1</APP_INITIALIZED><DB_TYPE>" & dbType & "</DB_TYPE>" &
                  "<MYSQL_CONNECTION_STRING>Server=old;Database=ninja</MYSQL_CONNECTION_STRING>" &
-                 "<OLEDB_FILE_PATH>c:\old.mdb</OLEDB_FILE_PATH><AUTO_BACKUP>1</AUTO_BACKUP><AUTO_BACKUP_TIMER></AUTO_BACKUP_TIMER>")
+                 "<OLEDB_FILE_PATH>c:\old.mdb</OLEDB_FILE_PATH><AUTO_BACKUP>1</AUTO_BACKUP><AUTO_BACKUP_TIMER></AUTO_BACKUP_TIMER>" &
+                 "<APR_TEMPLATE_FILE_PATH>c:\R&amp;D\t.apr</APR_TEMPLATE_FILE_PATH>")
         INI.TranslateConfigINI()
 
         Dim doc As New XmlDocument
@@ -42,6 +46,7 @@ Public Class INITests
         Assert.Equal("0", doc.DocumentElement("app_init").InnerText)
         Assert.Equal("1", doc.DocumentElement("auto_backup").InnerText)
         Assert.Null(doc.DocumentElement("auto_backup_timer"))
+        Assert.Equal("c:\R&D\t.apr", INI.GetValue(INI.VarTypes.apr_template_file_path, ""))
 
         Dim cons As List(Of SQL2.DB_Connection) = SQL2.ReadDbConnections(IniPath, "NinjaAutoprov", Nothing)
         Assert.Single(cons)
@@ -74,12 +79,14 @@ Public Class INITests
 
     <Fact>
     Public Sub SaveDbSync_NewEntryThenOnlyTimeStampReplaced()
+        IO.File.WriteAllText(IniPath, "not xml")
         INI.SaveDbSync(INI.SyncType.PhoneLicenses, New Date(2026, 1, 2, 3, 4, 5))
         Dim doc As New XmlDocument
         doc.Load(IniPath)
         Dim entry As XmlElement = doc.SelectSingleNode("/NinjaAutoprov/server_syncs/server_sync")
         Assert.Equal("151", entry("type").InnerText)
         Assert.Equal("2026-01-02T03:04:05", entry("time_stamp").InnerText)
+        Assert.Equal("not xml", IO.File.ReadAllText(IniPath & ".bkp"))
 
         entry("description").InnerText = "kept"
         doc.Save(IniPath)
