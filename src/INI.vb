@@ -126,14 +126,14 @@ Public Class INI
             System.IO.File.Delete(xmlFilePath)
 
             ' The new file has only an empty NinjaAutoprov root and an XML declaration.
-            Dim writter As New System.Xml.XmlTextWriter(xmlFilePath, System.Text.Encoding.UTF8)
-            writter.Formatting = Xml.Formatting.Indented
-            writter.Indentation = 2
-            writter.WriteStartDocument(True)
-            writter.WriteStartElement("NinjaAutoprov")
-            writter.WriteEndElement()
-            writter.WriteEndDocument()
-            writter.Close()
+            Dim writer As New System.Xml.XmlTextWriter(xmlFilePath, System.Text.Encoding.UTF8)
+            writer.Formatting = Xml.Formatting.Indented
+            writer.Indentation = 2
+            writer.WriteStartDocument(True)
+            writer.WriteStartElement("NinjaAutoprov")
+            writer.WriteEndElement()
+            writer.WriteEndDocument()
+            writer.Close()
             xmlDoc.Load(xmlFilePath)
         End Try
 
@@ -166,8 +166,8 @@ Public Class INI
         End Try
 
         Dim x As Xml.XmlElement = xmlDoc.DocumentElement
-        Dim appsync_name As String = [Enum].GetName(GetType(VarTypesOLD), VarTypesOLD.APP_INITIALIZED)
-        Dim appInitNode As Xml.XmlElement = x.SelectSingleNode("/NinjaAutoprov/" & appsync_name)
+        Dim appInitName As String = [Enum].GetName(GetType(VarTypesOLD), VarTypesOLD.APP_INITIALIZED)
+        Dim appInitNode As Xml.XmlElement = x.SelectSingleNode("/NinjaAutoprov/" & appInitName)
         ' Only files that still hold the old APP_INITIALIZED element are migrated. Otherwise
         ' nothing changes.
         If appInitNode Is Nothing Then Exit Sub
@@ -292,14 +292,14 @@ Public Class INI
 
             System.IO.File.Delete(xmlFilePath)
 
-            Dim writter As New System.Xml.XmlTextWriter(xmlFilePath, System.Text.Encoding.UTF8)
-            writter.Formatting = Xml.Formatting.Indented
-            writter.Indentation = 2
-            writter.WriteStartDocument(True)
-            writter.WriteStartElement("NinjaAutoprov")
-            writter.WriteEndElement()
-            writter.WriteEndDocument()
-            writter.Close()
+            Dim writer As New System.Xml.XmlTextWriter(xmlFilePath, System.Text.Encoding.UTF8)
+            writer.Formatting = Xml.Formatting.Indented
+            writer.Indentation = 2
+            writer.WriteStartDocument(True)
+            writer.WriteStartElement("NinjaAutoprov")
+            writer.WriteEndElement()
+            writer.WriteEndDocument()
+            writer.Close()
             xmlDoc.Load(xmlFilePath)
         End Try
 
@@ -316,12 +316,12 @@ Public Class INI
         End If
 
         Dim existingNode As Xml.XmlNode = Nothing
-        For Each profileNode As Xml.XmlNode In xmlDoc.SelectNodes(String.Format("{0}/server_sync", s))
-            Dim tNode As Xml.XmlNode = profileNode.SelectSingleNode("type")
+        For Each syncNode As Xml.XmlNode In xmlDoc.SelectNodes(String.Format("{0}/server_sync", s))
+            Dim tNode As Xml.XmlNode = syncNode.SelectSingleNode("type")
             ' The loop does not stop at the first match, so with duplicate types the last entry is
             ' the one updated.
             If tNode IsNot Nothing AndAlso tNode.InnerXml = syncType Then
-                existingNode = profileNode
+                existingNode = syncNode
             End If
         Next
 
