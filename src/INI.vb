@@ -196,18 +196,17 @@ Public Class INI
         If autoBackupTimer > "" Then SetValue(VarTypes.auto_backup_timer, autoBackupTimer)
 
         'CONNECTION TO MYSQL
-        Dim connString As String = constring
         If db_type > "" Then
             ' For type "1" the old file path is turned into a connection string. Other types keep
             ' the stored connection string as it is.
             If db_type = "1" Then
-                connString = HelpersObnorelPublic.SQL2.BuildConnectionString_OLEDB(oleDbFilePath)
+                constring = HelpersObnorelPublic.SQL2.BuildConnectionString_OLEDB(oleDbFilePath)
             End If
 
             Dim cons As New List(Of HelpersObnorelPublic.SQL2.DB_Connection)
             ' The migrated layout ends up with exactly one connection, with id 0 and a new
             ' identifier.
-            cons.Add(New HelpersObnorelPublic.SQL2.DB_Connection(0, HelpersObnorelPublic.Common.NewGUID(32), db_type, connString))
+            cons.Add(New HelpersObnorelPublic.SQL2.DB_Connection(0, HelpersObnorelPublic.Common.NewGUID(32), db_type, constring))
             HelpersObnorelPublic.SQL2.SaveDbConnections(HelpersAutoprov.INI.GetIniFilePath(), "NinjaAutoprov", cons)
         End If
     End Sub
@@ -271,7 +270,6 @@ Public Class INI
                 s.server_syncs.Add(n)
             End If
         Catch ex As Exception
-            Dim msg As String = ex.Message
         End Try
 
         Return s
